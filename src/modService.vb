@@ -9,6 +9,16 @@ Module modService
     Public Const THREAD_WAIT_USERTIMEOUT = 30000
 #End Region
 
+#Region "Global Variables"
+    ' The one list of checked-out computers; every request locks it.
+    Public _CASCADeUsers As New colCASCADeUsers
+    Public _CurrentUsers As Integer
+    Public _MaximumLeaseDays As Integer
+    Public _MaxConcurrentUsers As Integer
+    ' Its Build is written at the head of the users file.
+    Public _ServiceVersion As Version = Reflection.Assembly.GetExecutingAssembly.GetName.Version
+#End Region
+
 #Region "Error Returns"
     'General
     Public Const ONSTART_ERROR = 1000
@@ -77,4 +87,42 @@ Module modService
     Public Const USER_TERMINATED = 9003
 
 #End Region
+
+    ''' <summary>
+    ''' Writes one entry to the event log when the settings flag of the id's band is on. A
+    ''' failure to write is dropped, so logging never breaks a request.
+    ''' </summary>
+    Public Sub WriteLogEvent(ByVal pMessage As String, ByVal pEventID As Integer, ByVal pEntryType As EventLogEntryType, _
+                             ByVal pSource As String, ByVal pComputerName As String, ByVal pUserName As String)
+        Try
+            Dim lLog As Boolean = False
+            With My.Settings
+                Select Case pEventID \ 1000
+                    Case 0 : lLog = .LogCommMessages
+                    Case 1 : lLog = .LogErrorMessages
+                    Case 2 : lLog = .LogServiceMessages
+                    Case 3 : lLog = .LogFileMessages
+                    Case 6 : lLog = .LogCheckMessages
+                    Case 7 : lLog = .LogLeaseMessages
+                    Case 8 : lLog = .LogStatusMessages
+                    Case 9 : lLog = .LogTimeoutMessages
+                End Select
+            End With
+            If Not lLog Then Return
+
+            If pComputerName <> "" Then pMessage = pMessage & " Computer: " & pComputerName
+            If pUserName <> "" Then pMessage = pMessage & " User: " & pUserName
+            EventLog.WriteEntry(pSource, pMessage, pEntryType, pEventID)
+        Catch ex As Exception
+        End Try
+    End Sub
+
+    ''' <summary>
+    ''' Saves the users to CASCAD-eLM.clm in the working directory.
+    ''' </summary>
+    Public Sub SaveUsers()
+        If _CASCADeUsers.SaveCASCADeUsersToFile() = "" Then
+            WriteLogEvent(My.Resources.UserSaveErrorMessage & Now.ToString, FILE_WRITE_ERROR, EventLogEntryType.Error, My.Resources.Source, "", "")
+        End If
+    End Sub
 End Module
