@@ -9,6 +9,7 @@ Public Class VelmeVioService : Inherits ServiceBase
 
     Private mThreadAction As cThreadActionState
     Private mListener As cListener
+    Private mWatchdog As cUserWatchdog
 
     <MTAThread()> _
     Shared Sub Main()
@@ -41,6 +42,10 @@ Public Class VelmeVioService : Inherits ServiceBase
             mListener.Port = My.Settings.Port
             mListener.MaxConnections = My.Settings.MaxConnections
             mListener.Start()
+
+            mWatchdog = New cUserWatchdog(mThreadAction)
+            mWatchdog.UserTimeout = My.Settings.UserTimeout
+            mWatchdog.Start()
         Catch ex As Exception
             WriteLogEvent(ex.ToString, ONSTART_ERROR, EventLogEntryType.Error, My.Resources.Source, "", "")
         End Try

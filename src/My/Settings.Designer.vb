@@ -29,6 +29,15 @@ Namespace My
 
         <Global.System.Configuration.ApplicationScopedSettingAttribute(), _
          Global.System.Diagnostics.DebuggerNonUserCodeAttribute(), _
+         Global.System.Configuration.DefaultSettingValueAttribute("15")> _
+        Public ReadOnly Property UserTimeout() As Integer
+            Get
+                Return CType(Me("UserTimeout"), Integer)
+            End Get
+        End Property
+
+        <Global.System.Configuration.ApplicationScopedSettingAttribute(), _
+         Global.System.Diagnostics.DebuggerNonUserCodeAttribute(), _
          Global.System.Configuration.DefaultSettingValueAttribute("10")> _
         Public ReadOnly Property MaxConnections() As Integer
             Get
