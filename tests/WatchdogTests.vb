@@ -17,7 +17,7 @@ Public Class WatchdogTests
         _CASCADeUsers.Item("pc1").LastCheck = Now.AddMinutes(-11)
         mWatchdog.CheckUsers()
         Assert.Equal("Timeout", _CASCADeUsers.Item("pc1").CheckInStatus)
-        Assert.Equal("", _CASCADeUsers.Item("pc2").CheckInStatus & "")
+        Assert.Null(_CASCADeUsers.Item("pc2").CheckInStatus)
 
         Assert.Equal("StatusCheckSuccessful##pc1##bob##<EOF>", Send("USERCHECKSTATUS##pc1##bob<EOF>"))
         Assert.Equal("", _CASCADeUsers.Item("pc1").CheckInStatus)
@@ -44,7 +44,7 @@ Public Class WatchdogTests
         _CASCADeUsers.Item("pc2").LastCheck = Now.AddDays(-1)
         mWatchdog.CheckUsers()
         Assert.False(_CASCADeUsers.Contains("pc1"))
-        Assert.Equal("", _CASCADeUsers.Item("pc2").CheckInStatus & "")
+        Assert.Null(_CASCADeUsers.Item("pc2").CheckInStatus)
         Assert.Equal(1, _CurrentUsers)
     End Sub
 
