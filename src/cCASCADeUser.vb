@@ -355,6 +355,7 @@ Public Class colCASCADeUsers
             BF = New BinaryWriter(aFS)
 
             If Not Save(BF) Then
+                tFileName = ""
             End If
 
             aFS.Close()

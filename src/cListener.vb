@@ -59,24 +59,33 @@ Public Class cListener
 
                     Dim lBuffer(1024) As Byte
 
-                    While True
+                    While mThreadAction.StopThread = False And mThreadAction.Pause = False
+                        ' Waits a second at a time for a client, so that a stop or pause ends the listening.
+                        If Not mListener.Poll(1000000, SelectMode.SelectRead) Then Continue While
                         mClientSocket = mListener.Accept()
 
+                        ' A client that sends nothing for 30 seconds is dropped below.
+                        mClientSocket.ReceiveTimeout = 30000
 
                         Dim lCommand As String = Nothing
                         Dim lFound As Boolean = False
+                        Dim lStartTicks As Long = Now.Ticks
                         While True
-                            Dim lStartTicks As Long = Now.Ticks
                             lBuffer = New Byte(1024) {}
 
                             Dim lNumberReceived As Integer
 
 
-                            lNumberReceived = mClientSocket.Receive(lBuffer)
+                            Try
+                                lNumberReceived = mClientSocket.Receive(lBuffer)
+                            Catch ex As SocketException
+                                ' Timed out or reset by the client: dropped as a closed connection.
+                                lNumberReceived = 0
+                            End Try
 
                             lCommand = lCommand & (System.Text.Encoding.ASCII.GetString(lBuffer, 0, lNumberReceived))
 
-                            If (Now.Ticks - lStartTicks) / 10000000 > 30 Then
+                            If lNumberReceived = 0 Or (Now.Ticks - lStartTicks) / 10000000 > 30 Then
                                 Try
                                     mClientSocket.Shutdown(SocketShutdown.Both)
                                 Catch ex As Exception
@@ -100,7 +109,7 @@ Public Class cListener
                                     ProcessCommand(lCommand, pOut)
                                     mClientSocket.Send(System.Text.Encoding.ASCII.GetBytes(pOut), System.Text.Encoding.ASCII.GetBytes(pOut).Length, SocketFlags.None)
                                 Catch ex As Exception
-                                    Exit While
+                                    WriteLogEvent(My.Resources.ThreadErrorMessage & "_" & ex.ToString & "_" & Now.ToString, 1003, EventLogEntryType.Error, My.Resources.Source, "", "")
                                 End Try
                                 Try
                                     mClientSocket.Shutdown(SocketShutdown.Both)
@@ -114,8 +123,8 @@ Public Class cListener
 
                                 End Try
 
+                                Exit While
                             End If
-                            Exit While
                         End While
                     End While
                 Catch exSocket As SocketException
@@ -131,6 +140,9 @@ Public Class cListener
                     WriteLogEvent(My.Resources.ThreadErrorMessage & "_" & ex.ToString & "_" & Now.ToString, 1003, EventLogEntryType.Error, My.Resources.Source, "", "")
 
 
+                Finally
+                    ' Frees the port, so that the next pass can bind it again.
+                    If mListener IsNot Nothing Then mListener.Close()
                 End Try
             End If
 

@@ -116,4 +116,23 @@ Public Class CommandTests
         Assert.Equal("No Users", Send("FOO##pc1##bob<EOF>"))
     End Sub
 
+    <Fact>
+    Public Sub ARequestSplitAcrossPacketsIsAnswered()
+        Assert.Equal("No Users", Send("GETCURRENT", "USERS<EOF>"))
+    End Sub
+
+    <Fact>
+    Public Sub AClientThatResetsOrSendsNothingDoesNotStopTheListener()
+        Dim lReset As Net.Sockets.TcpClient = Connect()
+        Threading.Thread.Sleep(200)
+        lReset.Client.LingerState = New Net.Sockets.LingerOption(True, 0)
+        lReset.Close()
+        Assert.Equal("No Users", Send("GETCURRENTUSERS<EOF>"))
+
+        ' The silent client is dropped after 30 seconds; the request behind it is answered then.
+        Using lSilent As Net.Sockets.TcpClient = Connect()
+            Assert.Equal("No Users", Send("GETCURRENTUSERS<EOF>"))
+        End Using
+    End Sub
+
 End Class

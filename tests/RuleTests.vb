@@ -90,6 +90,11 @@ Public Class RuleTests
         ' A user in "Timeout" keeps its LastCheck; the others get the load time.
         Assert.Equal(lIdle, lUsers.Item("pc2").LastCheck)
         Assert.True(lUsers.Item("pc1").LastCheck > lIdle)
+
+        ' A user name that UTF-8 cannot encode fails the save, which answers no file name.
+        _CASCADeUsers.Item("pc2").UserName = ChrW(&HD800)
+        Assert.Equal("", _CASCADeUsers.SaveCASCADeUsersToFile(lFile))
+        File.Delete(lFile)
     End Sub
 
 End Class

@@ -35,14 +35,19 @@ Friend Module TestServer
         _MaximumLeaseDays = 10
     End Sub
 
-    ''' <summary>Sends one request and returns the whole reply.</summary>
-    Friend Function Send(ByVal pRequest As String) As String
+    ''' <summary>Sends one request, in the parts given with a pause between them, and returns the whole reply.</summary>
+    Friend Function Send(ByVal ParamArray pRequestParts() As String) As String
         For lTry As Integer = 1 To 50
             Try
-                Using lClient As New TcpClient("localhost", mPort)
+                Using lClient As TcpClient = Connect()
+                    ' A listener that never answers fails the test instead of hanging it.
+                    lClient.ReceiveTimeout = 60000
                     Dim lStream As NetworkStream = lClient.GetStream()
-                    Dim lBytes() As Byte = Text.Encoding.ASCII.GetBytes(pRequest)
-                    lStream.Write(lBytes, 0, lBytes.Length)
+                    For lPart As Integer = 0 To pRequestParts.Length - 1
+                        If lPart > 0 Then Threading.Thread.Sleep(200)
+                        Dim lBytes() As Byte = Text.Encoding.ASCII.GetBytes(pRequestParts(lPart))
+                        lStream.Write(lBytes, 0, lBytes.Length)
+                    Next
                     Return New StreamReader(lStream, Text.Encoding.ASCII).ReadToEnd()
                 End Using
             Catch ex As SocketException
@@ -51,6 +56,10 @@ Friend Module TestServer
             End Try
         Next
         Throw New TimeoutException("No listener on port " & mPort)
+    End Function
+
+    Friend Function Connect() As TcpClient
+        Return New TcpClient("localhost", mPort)
     End Function
 
     Friend Function EventLogEntries() As Integer
