@@ -220,9 +220,9 @@ Public Class cListener
         Dim lTrace As String = Nothing
         Dim lNewCASCADeUser As cCASCADeUser
 
+        Dim lCommand As String = ""
         Dim lComputerName As String = ""
         Dim lUserName As String = ""
-        Dim lLeaseData As String = ""
 
         Dim lCheckedOut As Boolean = False
         Dim lAlreadyOut As Boolean = False
@@ -238,11 +238,11 @@ Public Class cListener
                     Dim i As Integer = 0
                     For Each lParameter As String In pParameters
                         If i = 0 Then
-                            lComputerName = lParameter
+                            lCommand = lParameter
                         ElseIf i = 1 Then
-                            lUserName = lParameter
+                            lComputerName = lParameter
                         ElseIf i = 2 Then
-                            lLeaseData = lParameter
+                            lUserName = lParameter
                         End If
 
                         lTrace = lTrace & "##" & lParameter
@@ -250,9 +250,9 @@ Public Class cListener
 
                         i = i + 1
                     Next
-                    If lUserName <> "" Then
+                    If lComputerName <> "" Then
                         'Check to see if user exists
-                        lNewCASCADeUser = _CASCADeUsers.Item(lUserName)
+                        lNewCASCADeUser = _CASCADeUsers.Item(lComputerName)
                         If lNewCASCADeUser Is Nothing = False Then
                             'Check lease license and fix if expired
                             If lNewCASCADeUser.LeaseLicense = True Then ' Deal with User leased checkout
@@ -263,10 +263,10 @@ Public Class cListener
 
                                     'Terminate Lease
                                     _CASCADeUsers.Remove(lNewCASCADeUser)
-                                    lTrace = "LeaseForceCheckIn##" & lUserName & "##" & lLeaseData & "##<EOF>"
+                                    lTrace = "LeaseForceCheckIn##" & lComputerName & "##" & lUserName & "##<EOF>"
                                     lMessage = "Lease Terminated"
                                 ElseIf lNewCASCADeUser.LeaseExpireDate <= Now Then 'Check expiration date
-                                    lTrace = "LeaseExpired##" & lUserName & "##" & lLeaseData & "##" & lNewCASCADeUser.LeaseExpireDate.ToString & "##<EOF>"
+                                    lTrace = "LeaseExpired##" & lComputerName & "##" & lUserName & "##" & lNewCASCADeUser.LeaseExpireDate.ToString & "##<EOF>"
                                     _CASCADeUsers.Remove(lNewCASCADeUser)
                                     lMessage = "Lease Expired on " & lNewCASCADeUser.LeaseExpireDate.ToString
                                 ElseIf lNewCASCADeUser.LeaseExpireDate > Now.AddDays(_MaximumLeaseDays) Then
@@ -274,12 +274,12 @@ Public Class cListener
                                     lNewCASCADeUser.LastCheck = Now
                                     lNewCASCADeUser.LeaseExpireDate = Now.AddDays(_MaximumLeaseDays - 1)
                                     _CASCADeUsers.Add(lNewCASCADeUser)
-                                    lTrace = "LeaseReset##" & lUserName & "##" & lLeaseData & "##" & lNewCASCADeUser.LeaseExpireDate.ToString & "##<EOF>"
+                                    lTrace = "LeaseReset##" & lComputerName & "##" & lUserName & "##" & lNewCASCADeUser.LeaseExpireDate.ToString & "##<EOF>"
                                     lMessage = "Lease Reduced to Expire on " & lNewCASCADeUser.LeaseExpireDate.ToString
                                 Else 'Valid
                                     lNewCASCADeUser.LastCheck = Now
                                     _CASCADeUsers.Add(lNewCASCADeUser)
-                                    lTrace = "LeaseOK##" & lUserName & "##" & lLeaseData & "##" & lNewCASCADeUser.LeaseExpireDate.ToString & "##<EOF>"
+                                    lTrace = "LeaseOK##" & lComputerName & "##" & lUserName & "##" & lNewCASCADeUser.LeaseExpireDate.ToString & "##<EOF>"
                                     lMessage = "Lease Valid"
                                 End If
                                 SaveUsers()
@@ -291,11 +291,11 @@ Public Class cListener
                                 lCheckedOut = True
 
                                 SaveUsers()
-                                lTrace = "CheckOutExistingUserAdded##" & lUserName & "##" & lLeaseData & "##<EOF>"
+                                lTrace = "CheckOutExistingUserAdded##" & lComputerName & "##" & lUserName & "##<EOF>"
                                 lMessage = "License Already Checked Out"
 
                             End If
-                            WriteLogEvent(lMessage, 6100, EventLogEntryType.Information, My.Resources.Source, lUserName, lLeaseData)
+                            WriteLogEvent(lMessage, 6100, EventLogEntryType.Information, My.Resources.Source, lComputerName, lUserName)
 
                         Else
 
@@ -303,25 +303,25 @@ Public Class cListener
                             If _CASCADeUsers.Count < _MaxConcurrentUsers Then 'Check Out new License
 
                                 lNewCASCADeUser = New cCASCADeUser
-                                lNewCASCADeUser.ComputerName = lUserName
-                                lNewCASCADeUser.UserName = lLeaseData
+                                lNewCASCADeUser.ComputerName = lComputerName
+                                lNewCASCADeUser.UserName = lUserName
                                 lNewCASCADeUser.CheckOutDate = Now
                                 lNewCASCADeUser.LastCheck = Now
                                 _CASCADeUsers.Add(lNewCASCADeUser)
                                 lCheckedOut = True
 
                                 SaveUsers()
-                                lTrace = "CheckOutSuccessful##" & lUserName & "##" & lLeaseData & "##<EOF>"
-                                WriteLogEvent("License Checked Out", 6100, EventLogEntryType.Information, My.Resources.Source, lUserName, lLeaseData)
+                                lTrace = "CheckOutSuccessful##" & lComputerName & "##" & lUserName & "##<EOF>"
+                                WriteLogEvent("License Checked Out", 6100, EventLogEntryType.Information, My.Resources.Source, lComputerName, lUserName)
 
                             Else
-                                lTrace = "CheckOutFailedLicenseNotAvailable##" & lUserName & "##" & lLeaseData & "##<EOF>"
-                                WriteLogEvent("License Checkout Failed, Non Available", 6150, EventLogEntryType.Error, My.Resources.Source, lUserName, lLeaseData)
+                                lTrace = "CheckOutFailedLicenseNotAvailable##" & lComputerName & "##" & lUserName & "##<EOF>"
+                                WriteLogEvent("License Checkout Failed, Non Available", 6150, EventLogEntryType.Error, My.Resources.Source, lComputerName, lUserName)
                             End If
                         End If
                     Else
                         lTrace = "CheckOutFailedInvalidComputerName##<EOF>"
-                        WriteLogEvent("License Checkout Failed, Invalid Computer Name", 6150, EventLogEntryType.Error, My.Resources.Source, lUserName, lLeaseData)
+                        WriteLogEvent("License Checkout Failed, Invalid Computer Name", 6150, EventLogEntryType.Error, My.Resources.Source, lComputerName, lUserName)
                     End If
                 Else
                     lTrace = "CheckOutFailedMissingParameters##<EOF>"
@@ -345,9 +345,9 @@ Public Class cListener
         Dim lTrace As String = Nothing
         Dim lNewCASCADeUser As cCASCADeUser
 
+        Dim lCommand As String = ""
         Dim lComputerName As String = ""
         Dim lUserName As String = ""
-        Dim lLeaseData As String = ""
         Dim lMessage As String = ""
 
 
@@ -358,11 +358,11 @@ Public Class cListener
                     Dim i As Integer = 0
                     For Each lParameter As String In pParameters
                         If i = 0 Then
-                            lComputerName = lParameter
+                            lCommand = lParameter
                         ElseIf i = 1 Then
-                            lUserName = lParameter
+                            lComputerName = lParameter
                         ElseIf i = 2 Then
-                            lLeaseData = lParameter
+                            lUserName = lParameter
                         End If
 
                         lTrace = lTrace & "##" & lParameter
@@ -371,20 +371,20 @@ Public Class cListener
                         i = i + 1
                     Next
 
-                    If lUserName <> "" Then
-                        lNewCASCADeUser = _CASCADeUsers.Item(lUserName)
+                    If lComputerName <> "" Then
+                        lNewCASCADeUser = _CASCADeUsers.Item(lComputerName)
                         If lNewCASCADeUser Is Nothing = False Then
                             If lNewCASCADeUser.LeaseLicense = True Then
                                 If _MaximumLeaseDays = 0 Or lNewCASCADeUser.CheckInStatus = "Checkin Pending" Then
                                     'Zero Lease days give terminated license (Closes clients leaserenewals upon being returned.)
 
-                                    lTrace = "CheckInLeaseReturned##" & lUserName & "##" & lLeaseData & "##<EOF>"
+                                    lTrace = "CheckInLeaseReturned##" & lComputerName & "##" & lUserName & "##<EOF>"
                                     _CASCADeUsers.Remove(lNewCASCADeUser)
                                     lMessage = "Terminated Leased License Returned"
 
                                 ElseIf lNewCASCADeUser.LeaseExpireDate <= Now Then
                                     'Expired License Returned
-                                    lTrace = "CheckInLeaseExpired##" & lUserName & "##" & lLeaseData & "##" & lNewCASCADeUser.LeaseExpireDate.ToString & "##<EOF>"
+                                    lTrace = "CheckInLeaseExpired##" & lComputerName & "##" & lUserName & "##" & lNewCASCADeUser.LeaseExpireDate.ToString & "##<EOF>"
                                     _CASCADeUsers.Remove(lNewCASCADeUser)
                                     lMessage = "Expired Lease License Returned - " & lNewCASCADeUser.LeaseExpireDate.ToString
 
@@ -393,7 +393,7 @@ Public Class cListener
                                     'Reduce lease time remaining to LeaseMax
                                     lNewCASCADeUser.LastCheck = Now
                                     lNewCASCADeUser.LeaseExpireDate = Now.AddDays(_MaximumLeaseDays - 1)
-                                    lTrace = "CheckInLeaseReset##" & lUserName & "##" & lLeaseData & "##" & lNewCASCADeUser.LeaseExpireDate.ToString & "##<EOF>"
+                                    lTrace = "CheckInLeaseReset##" & lComputerName & "##" & lUserName & "##" & lNewCASCADeUser.LeaseExpireDate.ToString & "##<EOF>"
                                     _CASCADeUsers.Add(lNewCASCADeUser)
                                     lMessage = "Lease License Reduced to Expire On " & lNewCASCADeUser.LeaseExpireDate.ToString
 
@@ -401,24 +401,24 @@ Public Class cListener
                                 Else
                                     'Still valid
                                     lNewCASCADeUser.LastCheck = Now
-                                    lTrace = "CheckInLeaseCurrent##" & lUserName & "##" & lLeaseData & "##" & lNewCASCADeUser.LeaseExpireDate.ToString & "##<EOF>"
+                                    lTrace = "CheckInLeaseCurrent##" & lComputerName & "##" & lUserName & "##" & lNewCASCADeUser.LeaseExpireDate.ToString & "##<EOF>"
                                     _CASCADeUsers.Add(lNewCASCADeUser)
                                     lMessage = "Lease Valid, Expires on " & lNewCASCADeUser.LeaseExpireDate.ToString
 
 
                                 End If
                                 SaveUsers()
-                                WriteLogEvent(lMessage, 6200, EventLogEntryType.Information, My.Resources.Source, lUserName, lLeaseData)
+                                WriteLogEvent(lMessage, 6200, EventLogEntryType.Information, My.Resources.Source, lComputerName, lUserName)
                             Else
-                                lTrace = "CheckInSuccessful##" & lUserName & "##" & lLeaseData & "##<EOF>"
+                                lTrace = "CheckInSuccessful##" & lComputerName & "##" & lUserName & "##<EOF>"
                                 _CASCADeUsers.Remove(lNewCASCADeUser)
                                 SaveUsers()
-                                WriteLogEvent("License Checkin Complete", 6200, EventLogEntryType.Information, My.Resources.Source, lUserName, lLeaseData)
+                                WriteLogEvent("License Checkin Complete", 6200, EventLogEntryType.Information, My.Resources.Source, lComputerName, lUserName)
 
                             End If
                         Else
-                            lTrace = "CheckInFailedComputerNotFound##" & lUserName & "##" & lLeaseData & "##<EOF>"
-                            WriteLogEvent("License Checkin Failed, Computer ID not Found", 6250, EventLogEntryType.Error, My.Resources.Source, lUserName, lLeaseData)
+                            lTrace = "CheckInFailedComputerNotFound##" & lComputerName & "##" & lUserName & "##<EOF>"
+                            WriteLogEvent("License Checkin Failed, Computer ID not Found", 6250, EventLogEntryType.Error, My.Resources.Source, lComputerName, lUserName)
                         End If
                     Else
                         lTrace = "CheckInFailedInvalidComputerName##<EOF>"
@@ -446,9 +446,9 @@ Public Class cListener
         Dim lTrace As String = Nothing
         Dim lNewCASCADeUser As cCASCADeUser
 
+        Dim lCommand As String = ""
         Dim lComputerName As String = ""
         Dim lUserName As String = ""
-        Dim lLeaseData As String = ""
 
         Dim lCheckForced As Boolean = False
 
@@ -459,11 +459,11 @@ Public Class cListener
                     Dim i As Integer = 0
                     For Each lParameter As String In pParameters
                         If i = 0 Then
-                            lComputerName = lParameter
+                            lCommand = lParameter
                         ElseIf i = 1 Then
-                            lUserName = lParameter
+                            lComputerName = lParameter
                         ElseIf i = 2 Then
-                            lLeaseData = lParameter
+                            lUserName = lParameter
                         End If
 
                         lTrace = lTrace & "##" & lParameter
@@ -471,8 +471,8 @@ Public Class cListener
 
                         i = i + 1
                     Next
-                    If lUserName <> "" Then
-                        lNewCASCADeUser = _CASCADeUsers.Item(lUserName)
+                    If lComputerName <> "" Then
+                        lNewCASCADeUser = _CASCADeUsers.Item(lComputerName)
                         If lNewCASCADeUser Is Nothing = False Then
 
                             lNewCASCADeUser.LastCheck = Now
@@ -485,10 +485,10 @@ Public Class cListener
 
                 End If
                 If lCheckForced = True Then
-                    lTrace = "ForcedCheckInPending##" & lUserName & "##" & lLeaseData & "##<EOF>"
+                    lTrace = "ForcedCheckInPending##" & lComputerName & "##" & lUserName & "##<EOF>"
                     WriteLogEvent("Forced Checkin Pending", 6225, EventLogEntryType.Information, My.Resources.Source, "", "")
                 Else
-                    lTrace = "ForcedCheckInFailed##" & lUserName & "##" & lLeaseData & "##<EOF>"
+                    lTrace = "ForcedCheckInFailed##" & lComputerName & "##" & lUserName & "##<EOF>"
                     WriteLogEvent("Forced Checkin Failed", 6250, EventLogEntryType.Error, My.Resources.Source, "", "")
                 End If
             Else
@@ -507,9 +507,9 @@ Public Class cListener
         Dim lTrace As String = Nothing
         Dim lNewCASCADeUser As cCASCADeUser
 
+        Dim lCommand As String = ""
         Dim lComputerName As String = ""
         Dim lUserName As String = ""
-        Dim lLeaseData As String = ""
         Dim lMessage As String = ""
 
         Dim lCommTime As DateTime = Now
@@ -525,11 +525,11 @@ Public Class cListener
                         Dim i As Integer = 0
                         For Each lParameter As String In pParameters
                             If i = 0 Then
-                                lComputerName = lParameter
+                                lCommand = lParameter
                             ElseIf i = 1 Then
-                                lUserName = lParameter
+                                lComputerName = lParameter
                             ElseIf i = 2 Then
-                                lLeaseData = lParameter
+                                lUserName = lParameter
                             End If
 
                             lTrace = lTrace & "##" & lParameter
@@ -537,10 +537,10 @@ Public Class cListener
 
                             i = i + 1
                         Next
-                        If lUserName <> "" Then
+                        If lComputerName <> "" Then
                             'Check to see if user is checked out
 
-                            lNewCASCADeUser = _CASCADeUsers.Item(lUserName)
+                            lNewCASCADeUser = _CASCADeUsers.Item(lComputerName)
                             If lNewCASCADeUser Is Nothing = False Then
                                 'User Found, Check Lease License
 
@@ -551,7 +551,7 @@ Public Class cListener
                                         'Closes clients leaserenewals upon being returned. Clients should be forced into leaserenewal checkins 
                                         'if renewal is set for longer than expiration period
                                         'and _MaximumLeaseDays = 0
-                                        lTrace = "StatusLeaseCheckInForced##" & lUserName & "##" & lLeaseData & "##<EOF>"
+                                        lTrace = "StatusLeaseCheckInForced##" & lComputerName & "##" & lUserName & "##<EOF>"
                                         lMessage = "Status: Lease Terminated" 'Attempt Checkin to close lease
 
                                         _CASCADeUsers.Remove(lNewCASCADeUser)
@@ -560,7 +560,7 @@ Public Class cListener
                                         'Check lease expire date
                                         If lNewCASCADeUser.LeaseExpireDate <= lCommTime Then
                                             'Expired Lease License - Checkin User
-                                            lTrace = "StatusLeaseExpired##" & lUserName & "##" & lLeaseData & "##" & lNewCASCADeUser.LeaseExpireDate.ToString & "##<EOF>"
+                                            lTrace = "StatusLeaseExpired##" & lComputerName & "##" & lUserName & "##" & lNewCASCADeUser.LeaseExpireDate.ToString & "##<EOF>"
                                             lMessage = "Status: Lease Expired on " & lNewCASCADeUser.LeaseExpireDate.ToString
 
 
@@ -570,14 +570,14 @@ Public Class cListener
                                         ElseIf lNewCASCADeUser.LeaseExpireDate > lCommTime.AddDays(_MaximumLeaseDays) Then
                                             'Reduce lease time remaining to LeaseMax
                                             lNewCASCADeUser.LeaseExpireDate = lCommTime.AddDays(_MaximumLeaseDays - 1)
-                                            lTrace = "StatusLeaseReset##" & lUserName & "##" & lLeaseData & "##" & lNewCASCADeUser.LeaseExpireDate.ToString & "##<EOF>"
+                                            lTrace = "StatusLeaseReset##" & lComputerName & "##" & lUserName & "##" & lNewCASCADeUser.LeaseExpireDate.ToString & "##<EOF>"
                                             lMessage = "Status: Lease Reduced to " & lNewCASCADeUser.LeaseExpireDate.ToString
 
 
                                             SaveUsers()
                                         Else
                                             'Leased License Valid
-                                            lTrace = "StatusLeaseOK##" & lUserName & "##" & lLeaseData & "##" & lNewCASCADeUser.LeaseExpireDate.ToString & "##<EOF>"
+                                            lTrace = "StatusLeaseOK##" & lComputerName & "##" & lUserName & "##" & lNewCASCADeUser.LeaseExpireDate.ToString & "##<EOF>"
                                             lMessage = "Status: Lease Valid until " & lNewCASCADeUser.LeaseExpireDate.ToString
 
                                         End If
@@ -586,13 +586,13 @@ Public Class cListener
                                 Else
 
                                     If lNewCASCADeUser.CheckInStatus = "Checkin Pending" Then
-                                        lTrace = "StatusCheckInForced##" & lUserName & "##" & lLeaseData & "##<EOF>"
+                                        lTrace = "StatusCheckInForced##" & lComputerName & "##" & lUserName & "##<EOF>"
                                         _CASCADeUsers.Remove(lNewCASCADeUser)
                                         lMessage = "Status: License Checkout Terminated"
                                         SaveUsers()
                                     Else
                                         'No pending checkin
-                                        lTrace = "StatusCheckSuccessful##" & lUserName & "##" & lLeaseData & "##<EOF>"
+                                        lTrace = "StatusCheckSuccessful##" & lComputerName & "##" & lUserName & "##<EOF>"
                                         If lNewCASCADeUser.CheckInStatus = "Timeout" Then
                                             lNewCASCADeUser.CheckInStatus = ""
                                             lMessage = "Status: Timeout Averted, License Still Valid"
@@ -602,28 +602,28 @@ Public Class cListener
 
                                     End If
                                 End If
-                                WriteLogEvent(lMessage, 8000, EventLogEntryType.Information, My.Resources.Source, lUserName, lLeaseData)
+                                WriteLogEvent(lMessage, 8000, EventLogEntryType.Information, My.Resources.Source, lComputerName, lUserName)
 
                             Else
 
                                 'Check for License Availability
                                 If _CASCADeUsers.Count < _MaxConcurrentUsers Then
                                     lNewCASCADeUser = New cCASCADeUser
-                                    lNewCASCADeUser.ComputerName = lUserName
-                                    lNewCASCADeUser.UserName = lLeaseData
+                                    lNewCASCADeUser.ComputerName = lComputerName
+                                    lNewCASCADeUser.UserName = lUserName
                                     lNewCASCADeUser.CheckOutDate = lCommTime
                                     lNewCASCADeUser.LastCheck = lCommTime
-                                    lTrace = "StatusCheckAddUser##" & lUserName & "##" & lLeaseData & "##<EOF>"
+                                    lTrace = "StatusCheckAddUser##" & lComputerName & "##" & lUserName & "##<EOF>"
                                     _CASCADeUsers.Add(lNewCASCADeUser)
 
                                     SaveUsers()
 
                                     lMessage = "Status: User License Not found, License Available, License Checked out"
                                 Else
-                                    lTrace = "StatusCheckComputerNotFound##" & lUserName & "##" & lLeaseData & "##<EOF>"
+                                    lTrace = "StatusCheckComputerNotFound##" & lComputerName & "##" & lUserName & "##<EOF>"
                                     lMessage = "Status: User License Not found, License Not Available, License Request Rejected"
                                 End If
-                                WriteLogEvent(lMessage, 8000, EventLogEntryType.Information, My.Resources.Source, lUserName, lLeaseData)
+                                WriteLogEvent(lMessage, 8000, EventLogEntryType.Information, My.Resources.Source, lComputerName, lUserName)
                             End If
                         Else
                             lTrace = "StatusCheckInvalidComputerName##<EOF>"
@@ -743,9 +743,9 @@ Public Class cListener
         Dim lTrace As String = Nothing
         Dim lNewCASCADeUser As cCASCADeUser
 
+        Dim lCommand As String = ""
         Dim lComputerName As String = ""
         Dim lUserName As String = ""
-        Dim lLeaseData As String = ""
 
         Dim lCheckedOut As Boolean = False
         Dim lMessage As String = Nothing
@@ -757,11 +757,11 @@ Public Class cListener
                     Dim i As Integer = 0
                     For Each lParameter As String In pParameters
                         If i = 0 Then
-                            lComputerName = lParameter
+                            lCommand = lParameter
                         ElseIf i = 1 Then
-                            lUserName = lParameter
+                            lComputerName = lParameter
                         ElseIf i = 2 Then
-                            lLeaseData = lParameter
+                            lUserName = lParameter
                         End If
 
                         lTrace = lTrace & "##" & lParameter
@@ -769,8 +769,8 @@ Public Class cListener
 
                         i = i + 1
                     Next
-                    If lUserName <> "" Then
-                        lNewCASCADeUser = _CASCADeUsers.Item(lUserName)
+                    If lComputerName <> "" Then
+                        lNewCASCADeUser = _CASCADeUsers.Item(lComputerName)
                         If lNewCASCADeUser Is Nothing = False Then
                             _CASCADeUsers.Remove(lNewCASCADeUser)
                             SaveUsers()
@@ -786,10 +786,10 @@ Public Class cListener
                 End If
                 If lCheckedOut = True Then
                     lTrace = lMessage & lTrace
-                    WriteLogEvent(lTrace, 7100, EventLogEntryType.Information, My.Resources.Source, lUserName, lLeaseData)
+                    WriteLogEvent(lTrace, 7100, EventLogEntryType.Information, My.Resources.Source, lComputerName, lUserName)
                 Else
                     lTrace = lMessage & lTrace
-                    WriteLogEvent(lTrace, 7150, EventLogEntryType.Error, My.Resources.Source, lUserName, lLeaseData)
+                    WriteLogEvent(lTrace, 7150, EventLogEntryType.Error, My.Resources.Source, lComputerName, lUserName)
                 End If
             Else
                 lTrace = "LeaseInFailed"
@@ -811,8 +811,8 @@ Public Class cListener
 
         Dim lAttemptedValue As Integer
 
+        Dim lCommand As String = ""
         Dim lComputerName As String = ""
-        Dim lInstanceName As String = ""
         Dim lUserName As String = ""
         Dim lComputerNamevarInstanceNamevarUserNameLogin As String = ""
         Dim lTryValue As String = Nothing
@@ -824,9 +824,9 @@ Public Class cListener
                     Dim i As Integer = 0
                     For Each lParameter As String In pParameters
                         If i = 0 Then
-                            lComputerName = lParameter
+                            lCommand = lParameter
                         ElseIf i = 1 Then
-                            lInstanceName = lParameter
+                            lComputerName = lParameter
                         ElseIf i = 2 Then
                             lUserName = lParameter
                         ElseIf i = 3 Then
@@ -848,11 +848,11 @@ Public Class cListener
                             My.Settings.Save()
                         End If
                         lTrace = "LeaseMaxUpdateSuccessful" & lTrace
-                        WriteLogEvent(" Lease Maximum Days Changed to " & lAttemptedValue.ToString, 7200, EventLogEntryType.Information, My.Resources.Source, lInstanceName, lUserName)
+                        WriteLogEvent(" Lease Maximum Days Changed to " & lAttemptedValue.ToString, 7200, EventLogEntryType.Information, My.Resources.Source, lComputerName, lUserName)
 
                     Else
                         lTrace = "LeaseMaxUpdateFailed"
-                        WriteLogEvent("Lease Maximum Days Update Failure", 7250, EventLogEntryType.Error, My.Resources.Source, lInstanceName, lUserName)
+                        WriteLogEvent("Lease Maximum Days Update Failure", 7250, EventLogEntryType.Error, My.Resources.Source, lComputerName, lUserName)
                     End If
 
                 End If
@@ -894,7 +894,7 @@ Public Class cListener
 
     Private Function GetServiceStatus(ByVal pParameters() As String) As String
         Dim lStatusCode As Integer = 0
-        Dim lInstance As String = ""
+        Dim lCommand As String = ""
         Dim lComputerName As String = ""
         Dim lUserName As String = ""
         Dim lServiceName As String = ""
@@ -914,7 +914,7 @@ Public Class cListener
                         Dim i As Integer = 0
                         For Each lParameter As String In pParameters
                             If i = 0 Then
-                                lInstance = lParameter
+                                lCommand = lParameter
                             ElseIf i = 1 Then
                                 lComputerName = lParameter
                             ElseIf i = 2 Then
@@ -1013,7 +1013,7 @@ Public Class cListener
         Try
             Dim lAttemptedValue As Integer
             Dim lTrace As String = Nothing
-            Dim lInstance As String = ""
+            Dim lCommand As String = ""
             Dim lComputer As String = ""
             Dim lUserName As String = ""
             Dim lTryValue As String = ""
@@ -1024,7 +1024,7 @@ Public Class cListener
                         Dim i As Integer = 0
                         For Each lParameter As String In pParameters
                             If i = 0 Then
-                                lInstance = lParameter
+                                lCommand = lParameter
                             ElseIf i = 1 Then
                                 lComputer = lParameter
                             ElseIf i = 2 Then
