@@ -142,7 +142,7 @@ Public Class cCASCADeUser
             Return True
         Catch ex As Exception
             WriteLogEvent(My.Resources.UserSaveErrorMessage & Now.ToString, _
-                1007, EventLogEntryType.Error, My.Resources.Source, "", "")
+                USER_SAVE_ERROR, EventLogEntryType.Error, My.Resources.Source, "", "")
             Return False
         End Try
     End Function
@@ -163,7 +163,7 @@ Public Class cCASCADeUser
             Return True
         Catch ex As Exception
             WriteLogEvent(My.Resources.UserLoadErrorMessage & Now.ToString, _
-                1008, EventLogEntryType.Error, My.Resources.Source, "", "")
+                USER_LOAD_ERROR, EventLogEntryType.Error, My.Resources.Source, "", "")
             Return False
         End Try
 

@@ -109,7 +109,7 @@ Public Class cListener
                                     ProcessCommand(lCommand, pOut)
                                     mClientSocket.Send(System.Text.Encoding.ASCII.GetBytes(pOut), System.Text.Encoding.ASCII.GetBytes(pOut).Length, SocketFlags.None)
                                 Catch ex As Exception
-                                    WriteLogEvent(My.Resources.ThreadErrorMessage & "_" & ex.ToString & "_" & Now.ToString, 1003, EventLogEntryType.Error, My.Resources.Source, "", "")
+                                    WriteLogEvent(My.Resources.ThreadErrorMessage & "_" & ex.ToString & "_" & Now.ToString, THREAD_ERROR, EventLogEntryType.Error, My.Resources.Source, "", "")
                                 End Try
                                 Try
                                     mClientSocket.Shutdown(SocketShutdown.Both)
@@ -129,15 +129,15 @@ Public Class cListener
                     End While
                 Catch exSocket As SocketException
 
-                    WriteLogEvent(My.Resources.ThreadErrorMessage & "_" & exSocket.ToString & "_" & Now.ToString, 1003, EventLogEntryType.Error, My.Resources.Source, "", "")
+                    WriteLogEvent(My.Resources.ThreadErrorMessage & "_" & exSocket.ToString & "_" & Now.ToString, THREAD_ERROR, EventLogEntryType.Error, My.Resources.Source, "", "")
 
                 Catch ex As ThreadAbortException
 
-                    WriteLogEvent(My.Resources.ThreadAbortMessage & "_" & ex.ToString & "_" & Now.ToString, 1004, EventLogEntryType.Error, My.Resources.Source, "", "")
+                    WriteLogEvent(My.Resources.ThreadAbortMessage & "_" & ex.ToString & "_" & Now.ToString, THREAD_ABORT_ERROR, EventLogEntryType.Error, My.Resources.Source, "", "")
 
                 Catch ex As Exception
 
-                    WriteLogEvent(My.Resources.ThreadErrorMessage & "_" & ex.ToString & "_" & Now.ToString, 1003, EventLogEntryType.Error, My.Resources.Source, "", "")
+                    WriteLogEvent(My.Resources.ThreadErrorMessage & "_" & ex.ToString & "_" & Now.ToString, THREAD_ERROR, EventLogEntryType.Error, My.Resources.Source, "", "")
 
 
                 Finally
@@ -146,7 +146,7 @@ Public Class cListener
                 End Try
             End If
 
-            If mThreadAction.StopThread = False Then Thread.Sleep(5000)
+            If mThreadAction.StopThread = False Then Thread.Sleep(THREAD_WAIT_LISTEN)
 
         End While
     End Sub
@@ -295,7 +295,7 @@ Public Class cListener
                                 lMessage = "License Already Checked Out"
 
                             End If
-                            WriteLogEvent(lMessage, 6100, EventLogEntryType.Information, My.Resources.Source, lComputerName, lUserName)
+                            WriteLogEvent(lMessage, CHECKOUT_SUCCESS, EventLogEntryType.Information, My.Resources.Source, lComputerName, lUserName)
 
                         Else
 
@@ -312,25 +312,25 @@ Public Class cListener
 
                                 SaveUsers()
                                 lTrace = "CheckOutSuccessful##" & lComputerName & "##" & lUserName & "##<EOF>"
-                                WriteLogEvent("License Checked Out", 6100, EventLogEntryType.Information, My.Resources.Source, lComputerName, lUserName)
+                                WriteLogEvent("License Checked Out", CHECKOUT_SUCCESS, EventLogEntryType.Information, My.Resources.Source, lComputerName, lUserName)
 
                             Else
                                 lTrace = "CheckOutFailedLicenseNotAvailable##" & lComputerName & "##" & lUserName & "##<EOF>"
-                                WriteLogEvent("License Checkout Failed, Non Available", 6150, EventLogEntryType.Error, My.Resources.Source, lComputerName, lUserName)
+                                WriteLogEvent("License Checkout Failed, Non Available", CHECKOUT_FAILED, EventLogEntryType.Error, My.Resources.Source, lComputerName, lUserName)
                             End If
                         End If
                     Else
                         lTrace = "CheckOutFailedInvalidComputerName##<EOF>"
-                        WriteLogEvent("License Checkout Failed, Invalid Computer Name", 6150, EventLogEntryType.Error, My.Resources.Source, lComputerName, lUserName)
+                        WriteLogEvent("License Checkout Failed, Invalid Computer Name", CHECKOUT_FAILED, EventLogEntryType.Error, My.Resources.Source, lComputerName, lUserName)
                     End If
                 Else
                     lTrace = "CheckOutFailedMissingParameters##<EOF>"
-                    WriteLogEvent("License Checkout Failed, Missing Parameters", 6150, EventLogEntryType.Error, My.Resources.Source, "", "")
+                    WriteLogEvent("License Checkout Failed, Missing Parameters", CHECKOUT_FAILED, EventLogEntryType.Error, My.Resources.Source, "", "")
                 End If
 
             Else
                 lTrace = "CheckOutFailedInvalidParameters##<EOF>"
-                WriteLogEvent("License Checkout Failed, Invalid Parameters", 6150, EventLogEntryType.Error, My.Resources.Source, "", "")
+                WriteLogEvent("License Checkout Failed, Invalid Parameters", CHECKOUT_FAILED, EventLogEntryType.Error, My.Resources.Source, "", "")
             End If
 
             _CurrentUsers = _CASCADeUsers.Count
@@ -408,30 +408,30 @@ Public Class cListener
 
                                 End If
                                 SaveUsers()
-                                WriteLogEvent(lMessage, 6200, EventLogEntryType.Information, My.Resources.Source, lComputerName, lUserName)
+                                WriteLogEvent(lMessage, CHECKIN_SUCCESS, EventLogEntryType.Information, My.Resources.Source, lComputerName, lUserName)
                             Else
                                 lTrace = "CheckInSuccessful##" & lComputerName & "##" & lUserName & "##<EOF>"
                                 _CASCADeUsers.Remove(lNewCASCADeUser)
                                 SaveUsers()
-                                WriteLogEvent("License Checkin Complete", 6200, EventLogEntryType.Information, My.Resources.Source, lComputerName, lUserName)
+                                WriteLogEvent("License Checkin Complete", CHECKIN_SUCCESS, EventLogEntryType.Information, My.Resources.Source, lComputerName, lUserName)
 
                             End If
                         Else
                             lTrace = "CheckInFailedComputerNotFound##" & lComputerName & "##" & lUserName & "##<EOF>"
-                            WriteLogEvent("License Checkin Failed, Computer ID not Found", 6250, EventLogEntryType.Error, My.Resources.Source, lComputerName, lUserName)
+                            WriteLogEvent("License Checkin Failed, Computer ID not Found", CHECKIN_FAILED, EventLogEntryType.Error, My.Resources.Source, lComputerName, lUserName)
                         End If
                     Else
                         lTrace = "CheckInFailedInvalidComputerName##<EOF>"
-                        WriteLogEvent("Checkin Failed, Invaild Computer Name", 6250, EventLogEntryType.Error, My.Resources.Source, "", "")
+                        WriteLogEvent("Checkin Failed, Invaild Computer Name", CHECKIN_FAILED, EventLogEntryType.Error, My.Resources.Source, "", "")
                     End If
                 Else
                     lTrace = "CheckInFailedMissingParameters##<EOF>"
-                    WriteLogEvent("Checkin Failed, Missing Parameters", 6250, EventLogEntryType.Error, My.Resources.Source, "", "")
+                    WriteLogEvent("Checkin Failed, Missing Parameters", CHECKIN_FAILED, EventLogEntryType.Error, My.Resources.Source, "", "")
                 End If
 
             Else
                 lTrace = "CheckInFailedInvalidParameters##<EOF>"
-                WriteLogEvent("Checkin Failed, Invalid Parameters", 6250, EventLogEntryType.Error, My.Resources.Source, "", "")
+                WriteLogEvent("Checkin Failed, Invalid Parameters", CHECKIN_FAILED, EventLogEntryType.Error, My.Resources.Source, "", "")
             End If
 
             _CurrentUsers = _CASCADeUsers.Count
@@ -486,13 +486,13 @@ Public Class cListener
                 End If
                 If lCheckForced = True Then
                     lTrace = "ForcedCheckInPending##" & lComputerName & "##" & lUserName & "##<EOF>"
-                    WriteLogEvent("Forced Checkin Pending", 6225, EventLogEntryType.Information, My.Resources.Source, "", "")
+                    WriteLogEvent("Forced Checkin Pending", CHECKIN_PENDING, EventLogEntryType.Information, My.Resources.Source, "", "")
                 Else
                     lTrace = "ForcedCheckInFailed##" & lComputerName & "##" & lUserName & "##<EOF>"
-                    WriteLogEvent("Forced Checkin Failed", 6250, EventLogEntryType.Error, My.Resources.Source, "", "")
+                    WriteLogEvent("Forced Checkin Failed", CHECKIN_FAILED, EventLogEntryType.Error, My.Resources.Source, "", "")
                 End If
             Else
-                WriteLogEvent("Forced Check in Failed", 6250, EventLogEntryType.Error, My.Resources.Source, "", "")
+                WriteLogEvent("Forced Check in Failed", CHECKIN_FAILED, EventLogEntryType.Error, My.Resources.Source, "", "")
                 lTrace = "ForcedCheckInFailed##<EOF>"
             End If
 
@@ -602,7 +602,7 @@ Public Class cListener
 
                                     End If
                                 End If
-                                WriteLogEvent(lMessage, 8000, EventLogEntryType.Information, My.Resources.Source, lComputerName, lUserName)
+                                WriteLogEvent(lMessage, CHECKSTATUS_SUCCESS, EventLogEntryType.Information, My.Resources.Source, lComputerName, lUserName)
 
                             Else
 
@@ -623,30 +623,30 @@ Public Class cListener
                                     lTrace = "StatusCheckComputerNotFound##" & lComputerName & "##" & lUserName & "##<EOF>"
                                     lMessage = "Status: User License Not found, License Not Available, License Request Rejected"
                                 End If
-                                WriteLogEvent(lMessage, 8000, EventLogEntryType.Information, My.Resources.Source, lComputerName, lUserName)
+                                WriteLogEvent(lMessage, CHECKSTATUS_SUCCESS, EventLogEntryType.Information, My.Resources.Source, lComputerName, lUserName)
                             End If
                         Else
                             lTrace = "StatusCheckInvalidComputerName##<EOF>"
                             lMessage = "Status: Invalid computer name"
-                            WriteLogEvent(lMessage, 8100, EventLogEntryType.Error, My.Resources.Source, "", "")
+                            WriteLogEvent(lMessage, CHECKSTATUS_FAILED, EventLogEntryType.Error, My.Resources.Source, "", "")
 
                         End If
                     Else
                         lTrace = "StatusCheckMissingParameters##<EOF>"
                         lMessage = "Status: Missing Parameters"
-                        WriteLogEvent(lMessage, 8100, EventLogEntryType.Error, My.Resources.Source, "", "")
+                        WriteLogEvent(lMessage, CHECKSTATUS_FAILED, EventLogEntryType.Error, My.Resources.Source, "", "")
                     End If
 
                 Else
                     lTrace = "StatusCheckInvalidParameters##<EOF>"
                     lMessage = "Status: Invalid Parameters"
-                    WriteLogEvent(lMessage, 8100, EventLogEntryType.Error, My.Resources.Source, "", "")
+                    WriteLogEvent(lMessage, CHECKSTATUS_FAILED, EventLogEntryType.Error, My.Resources.Source, "", "")
                 End If
 
                 _CurrentUsers = _CASCADeUsers.Count
             End SyncLock
         Catch ex As Exception
-            WriteLogEvent("Status Check Error: " & ex.Message, 8100, EventLogEntryType.Error, My.Resources.Source, "", "")
+            WriteLogEvent("Status Check Error: " & ex.Message, CHECKSTATUS_FAILED, EventLogEntryType.Error, My.Resources.Source, "", "")
         End Try
 
         Return lTrace
@@ -710,26 +710,26 @@ Public Class cListener
                                 SaveUsers()
                                 _CurrentUsers = _CASCADeUsers.Count
                                 lTrace = lNewCASCADeUser.LeaseExpireDate.ToString
-                                WriteLogEvent("Lease Out Until " & lTrace, 7000, EventLogEntryType.Information, My.Resources.Source, pMachineID, pUserName)
+                                WriteLogEvent("Lease Out Until " & lTrace, LEASEOUT_SUCCESS, EventLogEntryType.Information, My.Resources.Source, pMachineID, pUserName)
                             Else
-                                WriteLogEvent(lTrace, 7050, EventLogEntryType.Error, My.Resources.Source, pMachineID, pUserName)
+                                WriteLogEvent(lTrace, LEASEOUT_FAILED, EventLogEntryType.Error, My.Resources.Source, pMachineID, pUserName)
                             End If
                         Else
                             lTrace = "LeaseOutFailed - Null Computer Name"
-                            WriteLogEvent(lTrace, 7050, EventLogEntryType.Error, My.Resources.Source, pMachineID, pUserName)
+                            WriteLogEvent(lTrace, LEASEOUT_FAILED, EventLogEntryType.Error, My.Resources.Source, pMachineID, pUserName)
                         End If
                     Else
                         lTrace = "LeaseOutFailed - Expire Date Exceeds Max Lease Time: " & pLeaseExpireDate
-                        WriteLogEvent(lTrace, 7050, EventLogEntryType.Error, My.Resources.Source, pMachineID, pUserName)
+                        WriteLogEvent(lTrace, LEASEOUT_FAILED, EventLogEntryType.Error, My.Resources.Source, pMachineID, pUserName)
                     End If
                 Else
                     lTrace = "LeaseOutFailed - Invalid Expire Date: " & pLeaseExpireDate
-                    WriteLogEvent(lTrace, 7050, EventLogEntryType.Error, My.Resources.Source, pMachineID, pUserName)
+                    WriteLogEvent(lTrace, LEASEOUT_FAILED, EventLogEntryType.Error, My.Resources.Source, pMachineID, pUserName)
                 End If
 
             Else
                 lTrace = "LeaseOutFailed - Null Expire Date"
-                WriteLogEvent(lTrace, 7050, EventLogEntryType.Error, My.Resources.Source, pMachineID, pUserName)
+                WriteLogEvent(lTrace, LEASEOUT_FAILED, EventLogEntryType.Error, My.Resources.Source, pMachineID, pUserName)
             End If
 
         End SyncLock
@@ -786,14 +786,14 @@ Public Class cListener
                 End If
                 If lCheckedOut = True Then
                     lTrace = lMessage & lTrace
-                    WriteLogEvent(lTrace, 7100, EventLogEntryType.Information, My.Resources.Source, lComputerName, lUserName)
+                    WriteLogEvent(lTrace, LEASEIN_SUCCESS, EventLogEntryType.Information, My.Resources.Source, lComputerName, lUserName)
                 Else
                     lTrace = lMessage & lTrace
-                    WriteLogEvent(lTrace, 7150, EventLogEntryType.Error, My.Resources.Source, lComputerName, lUserName)
+                    WriteLogEvent(lTrace, LEASEIN_FAILED, EventLogEntryType.Error, My.Resources.Source, lComputerName, lUserName)
                 End If
             Else
                 lTrace = "LeaseInFailed"
-                WriteLogEvent(lTrace, 7150, EventLogEntryType.Error, My.Resources.Source, "", "")
+                WriteLogEvent(lTrace, LEASEIN_FAILED, EventLogEntryType.Error, My.Resources.Source, "", "")
             End If
 
         End SyncLock
@@ -848,11 +848,11 @@ Public Class cListener
                             My.Settings.Save()
                         End If
                         lTrace = "LeaseMaxUpdateSuccessful" & lTrace
-                        WriteLogEvent(" Lease Maximum Days Changed to " & lAttemptedValue.ToString, 7200, EventLogEntryType.Information, My.Resources.Source, lComputerName, lUserName)
+                        WriteLogEvent(" Lease Maximum Days Changed to " & lAttemptedValue.ToString, LEASE_MAXUPDATE_SUCCESS, EventLogEntryType.Information, My.Resources.Source, lComputerName, lUserName)
 
                     Else
                         lTrace = "LeaseMaxUpdateFailed"
-                        WriteLogEvent("Lease Maximum Days Update Failure", 7250, EventLogEntryType.Error, My.Resources.Source, lComputerName, lUserName)
+                        WriteLogEvent("Lease Maximum Days Update Failure", LEASE_MAXUPDATE_FAILURE, EventLogEntryType.Error, My.Resources.Source, lComputerName, lUserName)
                     End If
 
                 End If
@@ -906,7 +906,7 @@ Public Class cListener
         Try
             SyncLock _CASCADeUsers
 
-                lStatusCode = 8000
+                lStatusCode = CHECKSTATUS_SUCCESS
 
 
                 If pParameters Is Nothing = False Then
@@ -945,7 +945,7 @@ Public Class cListener
                                 Case ServiceControllerStatus.StopPending
                                     lStatus = "StopPending"
                                 Case Else
-                                    lStatusCode = 8100
+                                    lStatusCode = CHECKSTATUS_FAILED
                                     lStatus = "Unknown"
                             End Select
                             Try
@@ -957,13 +957,13 @@ Public Class cListener
                             End Try
 
                         Else
-                            lStatusCode = 8100
+                            lStatusCode = CHECKSTATUS_FAILED
                             lStatus = "Unknown"
                         End If
 
                     End If
                 Else
-                    lStatusCode = 8100
+                    lStatusCode = CHECKSTATUS_FAILED
                     lStatus = "UnKnown"
                 End If
 
@@ -972,7 +972,7 @@ Public Class cListener
 
         Catch ex As Exception
             lStatus = "UnKnown"
-            lStatusCode = 8100
+            lStatusCode = CHECKSTATUS_FAILED
         End Try
 
         WriteLogEvent(lComputerName & "-" & lUserName & ": " & lServiceName & " Status=" & lStatus, lStatusCode, EventLogEntryType.Information, My.Resources.Source, "", "")
@@ -1049,10 +1049,10 @@ Public Class cListener
 
                             End With
                             lTrace = lTryValue
-                            WriteLogEvent("Log Settings Changed: " & lTrace & " = " & lAttemptedValue.ToString, 3001, EventLogEntryType.Information, My.Resources.Source, lComputer, lUserName)
+                            WriteLogEvent("Log Settings Changed: " & lTrace & " = " & lAttemptedValue.ToString, LOG_SETTINGS_INFO, EventLogEntryType.Information, My.Resources.Source, lComputer, lUserName)
                         Else
                             lTrace = "False"
-                            WriteLogEvent("Log Settings Change Error", 1010, EventLogEntryType.Error, My.Resources.Source, lComputer, lUserName)
+                            WriteLogEvent("Log Settings Change Error", LOG_SETTINGS_ERROR, EventLogEntryType.Error, My.Resources.Source, lComputer, lUserName)
                         End If
                     End If
                 End If
@@ -1061,7 +1061,7 @@ Public Class cListener
             Return lTrace
 
         Catch ex As Exception
-            WriteLogEvent("Log Settings Change Error", 1010, EventLogEntryType.Error, My.Resources.Source, "", "")
+            WriteLogEvent("Log Settings Change Error", LOG_SETTINGS_ERROR, EventLogEntryType.Error, My.Resources.Source, "", "")
             Return CStr(False)
 
         End Try
