@@ -68,7 +68,6 @@ Public Class cListener
                         mClientSocket.ReceiveTimeout = 30000
 
                         Dim lCommand As String = Nothing
-                        Dim lFound As Boolean = False
                         Dim lStartTicks As Long = Now.Ticks
                         While True
                             lBuffer = New Byte(1024) {}
@@ -224,8 +223,6 @@ Public Class cListener
         Dim lComputerName As String = ""
         Dim lUserName As String = ""
 
-        Dim lCheckedOut As Boolean = False
-        Dim lAlreadyOut As Boolean = False
         Dim lMessage As String = ""
 
         SyncLock _CASCADeUsers
@@ -283,12 +280,10 @@ Public Class cListener
                                     lMessage = "Lease Valid"
                                 End If
                                 SaveUsers()
-                                lAlreadyOut = True
                             Else
 
                                 lNewCASCADeUser.LastCheck = Now
                                 _CASCADeUsers.Add(lNewCASCADeUser)
-                                lCheckedOut = True
 
                                 SaveUsers()
                                 lTrace = "CheckOutExistingUserAdded##" & lComputerName & "##" & lUserName & "##<EOF>"
@@ -308,7 +303,6 @@ Public Class cListener
                                 lNewCASCADeUser.CheckOutDate = Now
                                 lNewCASCADeUser.LastCheck = Now
                                 _CASCADeUsers.Add(lNewCASCADeUser)
-                                lCheckedOut = True
 
                                 SaveUsers()
                                 lTrace = "CheckOutSuccessful##" & lComputerName & "##" & lUserName & "##<EOF>"
@@ -657,10 +651,6 @@ Public Class cListener
         Dim lTrace As String = Nothing
         Dim lNewCASCADeUser As cCASCADeUser
 
-        Dim lMachineID As String = ""
-        Dim lUserName As String = ""
-        Dim lLeaseExpireDate As String = ""
-
         Dim lCheckedOut As Boolean = False
 
         SyncLock _CASCADeUsers
@@ -804,9 +794,6 @@ Public Class cListener
 
     Private Function UpdateMaxLeaseDays(ByVal pParameters() As String) As String
 
-
-        Dim lUpdated As Boolean = False
-
         Dim lTrace As String = Nothing
 
         Dim lAttemptedValue As Integer
@@ -814,7 +801,6 @@ Public Class cListener
         Dim lCommand As String = ""
         Dim lComputerName As String = ""
         Dim lUserName As String = ""
-        Dim lComputerNamevarInstanceNamevarUserNameLogin As String = ""
         Dim lTryValue As String = Nothing
 
         SyncLock _CASCADeUsers
@@ -880,11 +866,7 @@ Public Class cListener
 
     Private Function GetDateTime() As String
         Try
-            Dim lTime As String
-
-            lTime = Now.ToString
-
-            Return lTime
+            Return Now.ToString
 
         Catch ex As Exception
             Return Nothing
@@ -901,7 +883,6 @@ Public Class cListener
         Dim lStatus As String = Nothing
 
         Dim lServiceController As ServiceController
-        Dim lOK As Boolean = False
 
         Try
             SyncLock _CASCADeUsers
@@ -984,7 +965,6 @@ Public Class cListener
     Private Function GetLogSettings() As String
         Try
             Dim lLogValue As Integer
-            Dim lLogValueString As String
             With My.Settings
                 lLogValue = 0
                 If .LogCommMessages Then lLogValue = lLogValue Or 1
@@ -996,9 +976,7 @@ Public Class cListener
                 If .LogTimeoutMessages Then lLogValue = lLogValue Or 64
                 If .LogStatusMessages Then lLogValue = lLogValue Or 128
 
-                lLogValueString = lLogValue.ToString
-
-                Return lLogValueString
+                Return lLogValue.ToString
             End With
 
 
@@ -1017,7 +995,6 @@ Public Class cListener
             Dim lComputer As String = ""
             Dim lUserName As String = ""
             Dim lTryValue As String = ""
-            Dim lServiceName As String = Nothing
             SyncLock _CASCADeUsers
                 If pParameters Is Nothing = False Then
                     If pParameters.Count > 0 Then
@@ -1062,7 +1039,7 @@ Public Class cListener
 
         Catch ex As Exception
             WriteLogEvent("Log Settings Change Error", LOG_SETTINGS_ERROR, EventLogEntryType.Error, My.Resources.Source, "", "")
-            Return CStr(False)
+            Return "False"
 
         End Try
     End Function
@@ -1071,18 +1048,14 @@ Public Class cListener
         Try
             Dim lProcess As Process
             Dim lProcessList As String = Nothing
-            Dim lProcesses() As Process
 
-            lProcesses = Process.GetProcesses
-            For Each lProcess In lProcesses
+            For Each lProcess In Process.GetProcesses
                 If lProcessList Is Nothing Then
                     lProcessList = lProcess.ProcessName
                 Else
                     lProcessList = lProcessList & "##" & lProcess.ProcessName
                 End If
             Next
-            lProcess = Nothing
-            lProcesses = Nothing
 
             Return lProcessList
 
