@@ -123,9 +123,6 @@ Public Class cCASCADeUser
     End Property
 
     Public Function Save(ByVal pBF As BinaryWriter) As Boolean
-        Dim BF As BinaryWriter
-        BF = pBF
-
         Try
             ' The field order here is the record format. Load must read the same fields in the
             ' same order and with the same types.
@@ -133,11 +130,11 @@ Public Class cCASCADeUser
             SaveString(pBF, mUserName)
             ' ToBinary keeps the Kind of the date along with its ticks, so LoadDate restores
             ' local or UTC times as they were.
-            BF.Write(mCheckOutDate.ToBinary)
-            BF.Write(mLastCheck.ToBinary)
+            pBF.Write(mCheckOutDate.ToBinary)
+            pBF.Write(mLastCheck.ToBinary)
             SaveString(pBF, mCheckInStatus)
-            BF.Write(mLeaseLicense)
-            BF.Write(mLeaseExpireDate.ToBinary)
+            pBF.Write(mLeaseLicense)
+            pBF.Write(mLeaseExpireDate.ToBinary)
 
             Return True
         Catch ex As Exception
@@ -148,8 +145,6 @@ Public Class cCASCADeUser
     End Function
 
     Public Function Load(ByVal pServiceVersion As Version, ByVal pFileBuildVersion As Integer, ByVal pBF As BinaryReader) As Boolean
-        Dim BF As BinaryReader
-        BF = pBF
         Try
 
             mComputerName = LoadString(pBF)
@@ -157,7 +152,7 @@ Public Class cCASCADeUser
             mCheckOutDate = LoadDate(pBF)
             mLastCheck = LoadDate(pBF)
             mCheckInStatus = LoadString(pBF)
-            mLeaseLicense = BF.ReadBoolean
+            mLeaseLicense = pBF.ReadBoolean
             mLeaseExpireDate = LoadDate(pBF)
 
             Return True
@@ -195,17 +190,11 @@ Public Class cCASCADeUser
     End Function
 
     Public Function LoadDate(ByVal pBF As BinaryReader) As Date
-        Dim tDate As Date
-        Dim iDate As Long
-        iDate = pBF.ReadInt64
-        tDate = Date.FromBinary(iDate)
-
-        Return tDate
+        Return Date.FromBinary(pBF.ReadInt64)
     End Function
 
 End Class
 
-#Region "CASCADeUsers collection"
 #Region "CASCADeUsers collection"
 
 '''<summary>
@@ -579,5 +568,4 @@ Public Class colCASCADeUsers
     End Function
 
 End Class
-#End Region
 #End Region
