@@ -488,16 +488,16 @@ Public Class colCASCADeUsers
 
     Public ReadOnly Property NextCASCADeUser(ByVal pCASCADeUser As cCASCADeUser) As cCASCADeUser
         Get
-            Dim pIndex As Long
+            Dim lIndex As Long
 
             If mCASCADeUsers.Count = 0 Then
                 Return Nothing
             Else
                 ' Navigation wraps around. With 3 users, Next of index 2 returns index 0. An
                 ' unknown user has index -1, so Next returns the first user and Prev the last.
-                pIndex = ZeroIndexOfItem(pCASCADeUser)
-                If pIndex < mCASCADeUsers.Count - 1 Then
-                    Return ItemWithZeroIndexOf(CInt(pIndex + 1))
+                lIndex = ZeroIndexOfItem(pCASCADeUser)
+                If lIndex < mCASCADeUsers.Count - 1 Then
+                    Return ItemWithZeroIndexOf(CInt(lIndex + 1))
                 Else
                     Return FirstCASCADeUser
                 End If
@@ -507,15 +507,15 @@ Public Class colCASCADeUsers
 
     Public ReadOnly Property PrevCASCADeUser(ByVal pCASCADeUser As cCASCADeUser) As cCASCADeUser
         Get
-            Dim pIndex As Long
+            Dim lIndex As Long
 
             If mCASCADeUsers.Count = 0 Then
                 Return Nothing
             Else
-                pIndex = ZeroIndexOfItem(pCASCADeUser)
+                lIndex = ZeroIndexOfItem(pCASCADeUser)
                 ' Prev of index 0 wraps to the last user.
-                If pIndex > 0 Then
-                    Return ItemWithZeroIndexOf(CInt(pIndex - 1))
+                If lIndex > 0 Then
+                    Return ItemWithZeroIndexOf(CInt(lIndex - 1))
                 Else
                     Return LastCASCADeUser
                 End If

@@ -100,13 +100,13 @@ Public Class cListener
                             End If
 
                             If lCommand.IndexOf("<EOF>") > -1 Then
-                                Dim pOut As String = Nothing
+                                Dim lOut As String = Nothing
 
 
                                 Try
                                     WriteLogEvent("Mesg:" & lCommand, 15, EventLogEntryType.Information, My.Resources.Source, "", "")
-                                    ProcessCommand(lCommand, pOut)
-                                    mClientSocket.Send(System.Text.Encoding.ASCII.GetBytes(pOut), System.Text.Encoding.ASCII.GetBytes(pOut).Length, SocketFlags.None)
+                                    ProcessCommand(lCommand, lOut)
+                                    mClientSocket.Send(System.Text.Encoding.ASCII.GetBytes(lOut), System.Text.Encoding.ASCII.GetBytes(lOut).Length, SocketFlags.None)
                                 Catch ex As Exception
                                     WriteLogEvent(My.Resources.ThreadErrorMessage & "_" & ex.ToString & "_" & Now.ToString, THREAD_ERROR, EventLogEntryType.Error, My.Resources.Source, "", "")
                                 End Try
